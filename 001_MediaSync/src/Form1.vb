@@ -92,8 +92,8 @@ Public Class Form1
                         End If
 
                         ' do_files joins localPath and a file name by plain concatenation, so
-                        ' localPath must end with "\".
-                        do_files(url & "/" & name & "/", credentials, localFilePath & "\")
+                        ' localPath must end with the platform's directory separator.
+                        do_files(url & "/" & name & "/", credentials, localFilePath & Path.DirectorySeparatorChar)
 
                         Application.DoEvents()
 
@@ -159,6 +159,7 @@ Public Class Form1
 
         SyncStart.Enabled = True
         SyncStart.Text = "Start Sync"
+        Button1.Enabled = True
         Label2.Visible = False
         syncstatus.Text = ""
         ProgressBar2.Visible = False
@@ -590,11 +591,12 @@ Public Class Form1
             keep_running = True
             number_of_files_deleted = 0
             number_of_folders_deleted = 0
+            number_of_updated_files = 0
 
             Button1.Focus()
             ' This does not return until the sync ends. A Cancel click is handled re-entrantly
             ' during its DoEvents calls.
-            DownloadFtpDirectory("ftp://ftp.sync-server.example/public_html/audio", credentials, My.Settings.audio_folder)
+            DownloadFtpDirectory(My.Settings.ftp_url, credentials, My.Settings.audio_folder)
 
         ElseIf SyncStart.Text = "Cancel Sync" Then
 
@@ -647,7 +649,7 @@ Public Class Form1
     Public Shared Function CheckForInternetConnection() As Boolean
         Try
             Using client = New WebClient()
-                Using stream = client.OpenRead("http://www.google.com")
+                Using stream = client.OpenRead(My.Settings.connection_check_url)
                     Return True
                 End Using
             End Using

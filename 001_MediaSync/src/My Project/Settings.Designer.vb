@@ -24,6 +24,23 @@ Namespace My
                 Me("audio_folder") = value
             End Set
         End Property
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("ftp://ftp.sync-server.example/public_html/audio")> _
+        Public ReadOnly Property ftp_url() As String
+            Get
+                Return CType(Me("ftp_url"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://www.google.com")> _
+        Public ReadOnly Property connection_check_url() As String
+            Get
+                Return CType(Me("connection_check_url"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
