@@ -2,6 +2,8 @@
 # Installs what is missing (Mono, Xvfb, pyftpdlib), builds both parts, then runs what is asked:
 #   bash run.sh test         runs all tests
 #   bash run.sh mediasync    starts MediaSync against the FTP and web servers of stubs/
+#   bash run.sh example      starts LicenseGate's example
+#   bash run.sh example etsy starts it with stubs/solvero-online.xml and the licence server stand-in
 set -euo pipefail
 cd "$(dirname "$0")"
 
@@ -14,9 +16,9 @@ if [ ${#missing[@]} -gt 0 ]; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends "${missing[@]}"
 fi
 
-projects=(001_MediaSync/tests/MediaSync.Tests.vbproj)
+projects=(001_MediaSync/tests/MediaSync.Tests.vbproj 002_SolveroLicensing/tests/LicenseGate.Tests.csproj 002_SolveroLicensing/example/Example.csproj)
 for project in "${projects[@]}"; do
-  dotnet build "$project" -nologo -v quiet -clp:ErrorsOnly -clp:NoSummary
+  dotnet build "$project" -nologo -v quiet
 done
 
 # Windows Forms needs a display: use Xvfb where there is none.
@@ -40,15 +42,29 @@ mediasync_servers() {
 case "${1:-}" in
   test)
     mediasync_servers
-    display mono 001_MediaSync/tests/bin/Debug/net48/MediaSync.Tests.exe
+    serve 8090 stubs/licence_server.py
+    xunit="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
+    status=0
+    display mono 001_MediaSync/tests/bin/Debug/net48/MediaSync.Tests.exe || status=1
+    mono "$xunit" 002_SolveroLicensing/tests/bin/Debug/net48/LicenseGate.Tests.dll || status=1
+    exit $status
     ;;
   mediasync)
     mediasync_servers
     cp stubs/MediaSync.exe.config 001_MediaSync/src/bin/Debug/net48/MediaSync.exe.config
     display mono 001_MediaSync/src/bin/Debug/net48/MediaSync.exe
     ;;
+  example)
+    example=002_SolveroLicensing/example/bin/Debug/net48
+    rm -f "$example/solvero-online.xml"
+    if [ "${2:-}" = etsy ]; then
+      serve 8090 stubs/licence_server.py
+      cp stubs/solvero-online.xml "$example/"
+    fi
+    display mono "$example/Example.exe"
+    ;;
   *)
-    echo "usage: bash run.sh test | mediasync" >&2
+    echo "usage: bash run.sh test | mediasync | example [etsy]" >&2
     exit 2
     ;;
 esac

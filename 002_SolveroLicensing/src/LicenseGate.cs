@@ -580,7 +580,7 @@ namespace Solvero.Licensing
             var cleaned = new string((activationCode ?? "").Where(c => !char.IsWhiteSpace(c)).ToArray());
             if (cleaned.StartsWith("SOLVERO-", StringComparison.OrdinalIgnoreCase))
             {
-                cleaned = cleaned.Substring(5);
+                cleaned = cleaned.Substring("SOLVERO-".Length);
             }
             var bytes = Convert.FromBase64String(cleaned);
             return Encoding.UTF8.GetString(bytes);
