@@ -45,8 +45,12 @@ case "${1:-}" in
     serve 8090 stubs/licence_server.py
     xunit="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
     status=0
-    display mono 001_MediaSync/tests/bin/Debug/net48/MediaSync.Tests.exe || status=1
-    mono "$xunit" 002_SolveroLicensing/tests/bin/Debug/net48/LicenseGate.Tests.dll || status=1
+    log=$(mktemp)
+    display mono 001_MediaSync/tests/bin/Debug/net48/MediaSync.Tests.exe 2>&1 | tee -a "$log" || status=1
+    mono "$xunit" 002_SolveroLicensing/tests/bin/Debug/net48/LicenseGate.Tests.dll 2>&1 | tee -a "$log" || status=1
+    # One closing line for both runs, from xunit's "Total: N, Errors: N, Failed: N" lines.
+    awk '/Total:/ { gsub(",", ""); for (i = 1; i < NF; i++) { if ($i == "Total:") total += $(i + 1); if ($i == "Errors:" || $i == "Failed:") failed += $(i + 1) } }
+         END { print "tests: " total - failed " passed, " failed " failed" }' "$log"
     exit $status
     ;;
   mediasync)
