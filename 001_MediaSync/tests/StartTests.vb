@@ -20,8 +20,8 @@ Public Class StartTests
             Assert.Equal(folder, form.Label3.Text)
         End Using
 
-        Assert.Equal({"keep.mp3", Path.Combine("Album", "song.mp3")},
-                     Directory.GetFiles(folder, "*", SearchOption.AllDirectories).Select(Function(f) f.Substring(folder.Length + 1)).OrderBy(Function(f) f.Length).ToArray())
+        Assert.Equal({Path.Combine(folder, "Album", "song.mp3"), Path.Combine(folder, "keep.mp3")},
+                     Directory.GetFiles(folder, "*", SearchOption.AllDirectories).OrderBy(Function(f) f))
         Directory.Delete(folder, True)
     End Sub
 
