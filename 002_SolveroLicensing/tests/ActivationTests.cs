@@ -1,5 +1,4 @@
 using System;
-using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Text;
@@ -13,7 +12,8 @@ namespace Solvero.Licensing.Tests
     {
         private const string ProductId = "SolveroExample";
 
-        private static string Refusal(string method, params object[] args)
+        // Calls LicenseGate's private Try... method, which must refuse, and returns its message.
+        internal static string Refusal(string method, params object[] args)
         {
             var all = args.Concat(new object[] { null }).ToArray();
             var activated = (bool)typeof(LicenseGate).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, all);

@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using System.Linq;
 using System.Reflection;
 using Xunit;
 
@@ -29,10 +28,7 @@ namespace Solvero.Licensing.Tests
 
         private static string Refusal(object settings, string receipt)
         {
-            var args = new object[] { "SolveroExample", settings, receipt, null };
-            var activated = (bool)typeof(LicenseGate).GetMethod("TryActivateWithEtsyReceipt", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, args);
-            Assert.False(activated);
-            return (string)args[3];
+            return ActivationTests.Refusal("TryActivateWithEtsyReceipt", "SolveroExample", settings, receipt);
         }
 
         private static string StubSettingsPath()

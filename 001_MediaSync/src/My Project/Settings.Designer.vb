@@ -24,6 +24,7 @@ Namespace My
                 Me("audio_folder") = value
             End Set
         End Property
+
         <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
          Global.System.Configuration.DefaultSettingValueAttribute("ftp://ftp.sync-server.example/public_html/audio")> _
