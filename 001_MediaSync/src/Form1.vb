@@ -39,15 +39,19 @@ Public Class Form1
 
             Dim lines = New List(Of String)()
 
-            Using response = CType(request.GetResponse(), FtpWebResponse)
-                Using responseStream = response.GetResponseStream()
-                    Using reader = New StreamReader(responseStream)
-                        While Not reader.EndOfStream
-                            lines.Add(reader.ReadLine())
-                        End While
+            Try
+                Using response = CType(request.GetResponse(), FtpWebResponse)
+                    Using responseStream = response.GetResponseStream()
+                        Using reader = New StreamReader(responseStream)
+                            While Not reader.EndOfStream
+                                lines.Add(reader.ReadLine())
+                            End While
+                        End Using
                     End Using
                 End Using
-            End Using
+            Catch ex As Exception
+                StopOnListingError(url)
+            End Try
 
             ' The count includes non-folder lines, so the bar advances on files too.
             ProgressBar2.Maximum = lines.Count
@@ -65,8 +69,10 @@ Public Class Form1
 
                 ' A Unix-style LIST line has permissions, links, owner, group, size, month, day,
                 ' time or year, then the name. Limiting the split to 9 parts keeps a name with
-                ' spaces whole in data(8), e.g. "My Album" stays one entry.
+                ' spaces whole in data(8), e.g. "My Album" stays one entry. A line with fewer parts,
+                ' such as a "total" line, names no entry.
                 Dim data As String() = line.Split(New Char() {" "c}, 9, StringSplitOptions.RemoveEmptyEntries)
+                If data.Length < 9 Then Continue For
                 Dim name = data(8)
                 Dim type = data(0)
 
@@ -199,21 +205,27 @@ Public Class Form1
         request.Credentials = credentials
         request.Method = WebRequestMethods.Ftp.ListDirectory
 
-        Dim response As FtpWebResponse = CType(request.GetResponse(), FtpWebResponse)
-        Dim reader As StreamReader = New StreamReader(response.GetResponseStream())
-
         Dim remote_files = New List(Of String)()
-        Dim line = reader.ReadLine()
 
-        ' Reading stops at the first empty line as well as at end of stream.
-        While Not [String].IsNullOrEmpty(line)
+        Try
+            Using response As FtpWebResponse = CType(request.GetResponse(), FtpWebResponse)
+                Using reader As StreamReader = New StreamReader(response.GetResponseStream())
 
-            remote_files.Add(line)
-            line = reader.ReadLine()
+                    Dim line = reader.ReadLine()
 
-        End While
+                    ' Reading stops at the first empty line as well as at end of stream.
+                    While Not [String].IsNullOrEmpty(line)
 
-        reader.Close()
+                        remote_files.Add(line)
+                        line = reader.ReadLine()
+
+                    End While
+
+                End Using
+            End Using
+        Catch ex As Exception
+            StopOnListingError(url)
+        End Try
 
         ProgressBar1.Maximum = remote_files.Count
 
@@ -512,6 +524,18 @@ Public Class Form1
 
         Next
 
+    End Sub
+
+    ''' <summary>
+    ''' A folder that cannot be listed ends the sync as a cancel does, so the cleanup does not delete
+    ''' local files that its listing would have kept.
+    ''' </summary>
+    Private Sub StopOnListingError(url As String)
+        syncstatus.Text = "Cannot List Folder:" & vbNewLine & url
+        System.Media.SystemSounds.Beep.Play()
+        Application.DoEvents()
+        Threading.Thread.Sleep(3000)
+        keep_running = False
     End Sub
 
     ''' <summary>

@@ -41,7 +41,8 @@ Public Class SyncTests
         Write("x", "Old Album", "old.mp3")
         Write("x", "root.mp3")
 
-        ' PerformClick returns once the sync has ended and its closing message was answered.
+        ' PerformClick returns once the sync has ended and its closing message was answered. The
+        ' server's folder listing starts with a "total" line, which has no name.
         Form.SyncStart.PerformClick()
 
         Assert.Equal({"Sync Completed!" & vbNewLine & vbNewLine & "4 files updated" & vbNewLine & "3 local files deleted"}, Driver.Messages)
@@ -79,6 +80,42 @@ Public Class SyncTests
         Assert.InRange(Directory.GetFiles(LocalFolder, "*.mp3", SearchOption.AllDirectories).Length, 2, 4)
         Assert.Equal("Start Sync", Form.SyncStart.Text)
         Assert.True(Form.SyncStart.Enabled And Form.Button1.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub AServerFolderThatCannotBeListedStopsTheSyncWithoutCleanup()
+        Write("x", "root.mp3")
+        Dim syncUrl = My.Settings.ftp_url
+        My.Settings("ftp_url") = syncUrl & "/missing"
+        Try
+            Form.SyncStart.PerformClick()
+        Finally
+            My.Settings("ftp_url") = syncUrl
+        End Try
+
+        ' A folder removed from the server after the listing that named it.
+        Dim album = Directory.CreateDirectory(Path.Combine(ServerFolder, "Album")).FullName
+        File.WriteAllText(Path.Combine(album, "song.mp3"), "x")
+        Dim remover As New Timer With {.Interval = 1}
+        AddHandler remover.Tick, Sub()
+                                     If Form.Label2.Text = "Syncing Folder: Album" Then
+                                         remover.Stop()
+                                         Directory.Delete(album, True)
+                                     End If
+                                 End Sub
+        remover.Start()
+        Try
+            Form.SyncStart.PerformClick()
+        Finally
+            remover.Dispose()
+            If Directory.Exists(album) Then Directory.Delete(album, True)
+        End Try
+
+        Assert.Equal(2, Driver.Messages.Count)
+        Assert.All(Driver.Messages, Sub(message) Assert.Equal("Sync Cancelled!" & vbNewLine & vbNewLine & "0 files updated", message))
+        Assert.Equal({Local("Album"), Local("root.mp3")}, Directory.GetFileSystemEntries(LocalFolder).OrderBy(Function(f) f))
+        Assert.True(Form.SyncStart.Enabled And Form.Button1.Enabled)
+        Assert.Equal("Start Sync", Form.SyncStart.Text)
     End Sub
 
     <Fact>
