@@ -297,6 +297,7 @@ Public Class Form1
                         Continue For
                     End Try
                     size = response_temp.ContentLength
+                    response_temp.Close()
 
                     ' Maximum is an Integer, so the Long size is narrowed here. A size above
                     ' Integer.MaxValue bytes throws OverflowException outside the Try.
@@ -446,6 +447,7 @@ Public Class Form1
                             Continue For
                         End Try
                         size = response_temp.ContentLength
+                        response_temp.Close()
 
                         ProgressBar3.Maximum = size
 
