@@ -10,6 +10,7 @@ using System.Net;
 using System.Security;
 using System.Security.Cryptography;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Web.Script.Serialization;
 using System.Windows.Forms;
 using System.Xml;
@@ -442,7 +443,10 @@ namespace Solvero.Licensing
             {
                 return value;
             }
-            return "\"" + value.Replace("\\", "\\\\").Replace("\"", "\\\"") + "\"";
+            // Backslashes are literal unless a quote follows: double those before a quote, which is
+            // then escaped, and those before the closing quote.
+            var escaped = Regex.Replace(value, @"(\\*)""", @"$1$1\""");
+            return "\"" + Regex.Replace(escaped, @"(\\+)\z", "$1$1") + "\"";
         }
 
         private static void HandleOnlineResult(OnlineCheckResult result, string installedVersion, OnlineSettings settings)
