@@ -69,10 +69,14 @@ Public Class Form1
 
                 ' A Unix-style LIST line has permissions, links, owner, group, size, month, day,
                 ' time or year, then the name. Limiting the split to 9 parts keeps a name with
-                ' spaces whole in data(8), e.g. "My Album" stays one entry. A line with fewer parts,
-                ' such as a "total" line, names no entry.
+                ' spaces whole in data(8), e.g. "My Album" stays one entry. A line with fewer parts
+                ' names no entry: a "total" line is passed over, and any other, as in a DOS-style
+                ' listing, stops the sync before its cleanup would delete what the server holds.
                 Dim data As String() = line.Split(New Char() {" "c}, 9, StringSplitOptions.RemoveEmptyEntries)
-                If data.Length < 9 Then Continue For
+                If data.Length < 9 Then
+                    If data.Length > 0 AndAlso data(0) <> "total" Then StopOnListingError(url)
+                    Continue For
+                End If
                 Dim name = data(8)
                 Dim type = data(0)
 
