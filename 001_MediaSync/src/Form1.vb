@@ -81,7 +81,6 @@ Public Class Form1
                 Dim type = data(0)
 
                 Dim localFilePath = Path.Combine(localPath, name)
-                Dim fileUrl = url + name
 
                 If type(0) = "d" Then
 
