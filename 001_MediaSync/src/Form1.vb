@@ -217,7 +217,7 @@ Public Class Form1
                     Dim line = reader.ReadLine()
 
                     ' Reading stops at the first empty line as well as at end of stream.
-                    While Not [String].IsNullOrEmpty(line)
+                    While Not String.IsNullOrEmpty(line)
 
                         remote_files.Add(line)
                         line = reader.ReadLine()
@@ -241,7 +241,7 @@ Public Class Form1
             ' Matches ".mp3" anywhere in the name, ignoring case, not only as the extension.
             If remote_files.Item(i).ToLower.Contains(".mp3") Then
 
-                If Not IsInsideFolder(localPath, localPath & remote_files.Item(i).ToString) Then
+                If Not IsInsideFolder(localPath, localPath & remote_files.Item(i)) Then
                     Continue For
                 End If
 
@@ -253,9 +253,9 @@ Public Class Form1
 
                 ' The name is recorded before any download attempt, so the cleanup keeps the local
                 ' file even when the download below fails.
-                server_files.Add(localPath & remote_files.Item(i).ToString)
+                server_files.Add(localPath & remote_files.Item(i))
 
-                If Not File.Exists(localPath & remote_files.Item(i).ToString) Then
+                If Not File.Exists(localPath & remote_files.Item(i)) Then
 
                     Application.DoEvents()
                     If Not keep_running Then
@@ -267,14 +267,14 @@ Public Class Form1
                     Dim fileUrl As String = ""
 
                     If url.EndsWith("/") Then
-                        fileUrl = url & remote_files.Item(i).ToString
+                        fileUrl = url & remote_files.Item(i)
                     Else
-                        fileUrl = url & "/" & remote_files.Item(i).ToString
+                        fileUrl = url & "/" & remote_files.Item(i)
                     End If
 
-                    Dim localFilePath = localPath & remote_files.Item(i).ToString
+                    Dim localFilePath = localPath & remote_files.Item(i)
 
-                    syncstatus.Text = "Downloading:" & vbNewLine & remote_files.Item(i).ToString
+                    syncstatus.Text = "Downloading:" & vbNewLine & remote_files.Item(i)
                     Application.DoEvents()
 
                     Dim request_temp As FtpWebRequest
@@ -291,7 +291,7 @@ Public Class Form1
                         response_temp = CType(request_temp.GetResponse(), FtpWebResponse)
 
                     Catch ex As Exception
-                        syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i).ToString
+                        syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i)
                         System.Media.SystemSounds.Beep.Play()
                         Application.DoEvents()
                         ' This blocks the UI thread for 3 seconds so the message stays readable.
@@ -366,7 +366,7 @@ Public Class Form1
                         End Using
 
                     Catch ex As Exception
-                        syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i).ToString
+                        syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i)
                         System.Media.SystemSounds.Beep.Play()
                         Application.DoEvents()
                         Threading.Thread.Sleep(3000)
@@ -384,18 +384,18 @@ Public Class Form1
                 Else
 
                     ProgressBar1.Value = i + 1
-                    syncstatus.Text = "Checking existing file:" & vbNewLine & remote_files.Item(i).ToString
+                    syncstatus.Text = "Checking existing file:" & vbNewLine & remote_files.Item(i)
                     Application.DoEvents()
 
-                    Dim urlz = url & "/" & remote_files.Item(i).ToString
+                    Dim urlz = url & "/" & remote_files.Item(i)
                     If url.EndsWith("/") Then
-                        urlz = url & remote_files.Item(i).ToString
+                        urlz = url & remote_files.Item(i)
                     End If
                     ' ReturnRemoteFileSize gives -1 on any failure. That never equals a local
                     ' length, so a failed size query leads to a download attempt.
                     Dim remote_size = ReturnRemoteFileSize(urlz, credentials)
 
-                    Dim local_s As New IO.FileInfo(localPath & remote_files.Item(i).ToString)
+                    Dim local_s As New IO.FileInfo(localPath & remote_files.Item(i))
                     Dim local_size As Long
 
                     If Not keep_running Then
@@ -416,18 +416,18 @@ Public Class Form1
 
                         ProgressBar1.Value = i + 1
 
-                        syncstatus.Text = "Downloading:" & vbNewLine & remote_files.Item(i).ToString
+                        syncstatus.Text = "Downloading:" & vbNewLine & remote_files.Item(i)
                         Application.DoEvents()
 
                         Dim fileUrl As String = ""
 
                         If url.EndsWith("/") Then
-                            fileUrl = url & remote_files.Item(i).ToString
+                            fileUrl = url & remote_files.Item(i)
                         Else
-                            fileUrl = url & "/" & remote_files.Item(i).ToString
+                            fileUrl = url & "/" & remote_files.Item(i)
                         End If
 
-                        Dim localFilePath = localPath & remote_files.Item(i).ToString
+                        Dim localFilePath = localPath & remote_files.Item(i)
 
                         Dim request_temp As FtpWebRequest
 
@@ -443,7 +443,7 @@ Public Class Form1
                             response_temp = CType(request_temp.GetResponse(), FtpWebResponse)
 
                         Catch ex As Exception
-                            syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i).ToString
+                            syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i)
                             System.Media.SystemSounds.Beep.Play()
                             Application.DoEvents()
                             Threading.Thread.Sleep(3000)
@@ -506,7 +506,7 @@ Public Class Form1
                             End Using
 
                         Catch ex As Exception
-                            syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i).ToString
+                            syncstatus.Text = "Cannot Download:" & vbNewLine & remote_files.Item(i)
                             System.Media.SystemSounds.Beep.Play()
                             Application.DoEvents()
                             Threading.Thread.Sleep(3000)
