@@ -594,8 +594,7 @@ Public Class Form1
                 Exit Sub
             End If
 
-            Dim CFIC As Boolean = CheckForInternetConnection()
-            If CFIC = False Then
+            If CheckForInternetConnection() = False Then
                 MsgBox("No Internet Connection!", MsgBoxStyle.Information, "Media Sync")
                 Exit Sub
             End If
@@ -728,9 +727,7 @@ Public Class Form1
             Dim files As String() = Directory.GetFiles(search_folder, "*.*", SearchOption.AllDirectories)
 
             For Each filex As String In files
-                Dim filey As String = System.IO.Path.GetFileName(filex)
-
-                If filey.Contains("&") Then
+                If Path.GetFileName(filex).Contains("&") Then
                     Try
                         File.Delete(filex)
                     Catch ex As Exception
